@@ -64,12 +64,13 @@ Public Class ClientStatusRequest
 
     Private Sub Clients_List_Download_Completed(ByVal sender As Object,
         ByVal e As DownloadStringCompletedEventArgs)
+        RemoveHandler webClient.DownloadStringCompleted, AddressOf Clients_List_Download_Completed
         Try
             Dim DecryptedClientListStr As String
 
             DecryptedClientListStr = e.Result
             If UpdateDataTable(DecryptedClientListStr) Then
-                SaveUnicodeTextFile(myLocalFilename, DecryptedClientListStr)
+                SaveUnicodeTextFile(myMainPath & myLocalFilename, DecryptedClientListStr)
                 myClientsListDownloaded = True
                 RaiseEvent Clients_List_Downloaded()
                 myInternetConnction = True
@@ -219,6 +220,7 @@ Public Class ClientStatusRequest
             GetClientStatus = "Status_Unregistered"
 
         End Try
+        RaiseEvent client_status_received(GetClientStatus, Details, File_Expiration_date, Client_Expiration_date, Client_ID, EnableDryContact)
 
     End Function
 
