@@ -4,7 +4,20 @@ Imports System.IO
 
 Public Module modClientStatusRequest
     Public Sub SaveClientListTable(ByVal filename As String)
-
+        Dim j As Short
+        Dim Values(dtClientList.Columns.Count - 1) As String
+        For j = 0 To dtClientList.Columns.Count - 1
+            Values(j) = dtClientList.Columns(j).ColumnName
+        Next
+        Dim AllText As String = dtClientList.TableName & SepTableName & Join(Values, sTab) & sNewLine
+        For Each Row As DataRow In dtClientList.Select()
+            For j = 0 To dtClientList.Columns.Count - 1
+                Values(j) = Row(j).ToString.Replace(vbCrLf, "$$")
+                If Values(j) = "" Then Values(j) = "^^"
+            Next
+            AllText = AllText & Join(Values, sTab) & sNewLine
+        Next
+        SaveUnicodeTextFile(filename, ENECRYPTION(AllText, myKey, False))
     End Sub
     Public Function CreateNewTable(ByVal NewName As String) As DataTable
         Dim Dt As New DataTable

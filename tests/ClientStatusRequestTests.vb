@@ -107,6 +107,40 @@ Public Class ClientStatusRequestTests
     End Sub
 
     <Fact>
+    Sub SavedListComesBackOfflineAndByDownload()
+        Dim request = NewRequest(New Uri(Folder & "cl_lst.ttt").AbsoluteUri)
+        dtClientList = CreateNewTable("15-3-29")
+        dvClientList = dtClientList.DefaultView
+        For Each serial In {"SN-1", "SN-2", "SN-3"}
+            Dim client = dvClientList.AddNew()
+            SetDefaultEvent(client)
+            client(cn_client_ID) = Id_Format_INT(MaxID(cn_client_ID) + 1)
+            client(cn_local_ID) = Id_Format_INT(dvClientList.Count - 1)
+            client(cn_client_Serial_Code) = serial
+            client(cn_status) = Status_Forever
+            client(cn_Comments) = "first line" & vbCrLf & "second line"
+            client.EndEdit()
+        Next
+        Dim saved = Dump(dtClientList)
+        SaveClientListTable(Folder & "cl_lst.ttt")
+        Assert.True(File.Exists(Folder & "cl_lst.ttt"))
+
+        request.prLocalFilename = "cl_lst.ttt"
+        Assert.Equal(saved, Dump(dtClientList))
+        dtClientList = Nothing
+        Download(request)
+        Assert.Equal(saved, Dump(dtClientList))
+        Dim fileExpiry As Date
+        Assert.Equal(Status_Forever, request.GetClientStatus("SN-3", "", fileExpiry, Nothing, ""))
+        Assert.Equal(New Date(2029, 3, 15), fileExpiry)
+    End Sub
+
+    Shared Function Dump(list As DataTable) As String
+        Return list.TableName & vbLf & String.Join(vbLf, list.Columns.Cast(Of DataColumn).Select(Function(c) c.ColumnName)) & vbLf &
+            String.Join(vbLf, list.Rows.Cast(Of DataRow).Select(Function(r) String.Join("|", r.ItemArray)))
+    End Function
+
+    <Fact>
     Sub EachRequestRaisesOneEvent()
         Dim request = NewRequest(WriteList("list.txt", "15-3-29", Header, Clients))
         Download(request)
