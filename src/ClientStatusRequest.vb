@@ -90,15 +90,16 @@ Public Class ClientStatusRequest
         Try
             Dim EncrtyptedClientListStr As String = ENECRYPTION(EneStr, myKey, True)
             stage = 1
-            dtClientList = ConvertStringToDataTable_WithoutTab(EncrtyptedClientListStr)
+            Dim NewClientList As DataTable = ConvertStringToDataTable_WithoutTab(EncrtyptedClientListStr)
             Dim Conditions(2) As Boolean
-            Conditions(0) = dtClientList.Columns.Contains("client_ID")
-            Conditions(1) = dtClientList.Columns.Contains("client_serial_code")
-            Conditions(2) = dtClientList.Rows.Count > 2
+            Conditions(0) = NewClientList.Columns.Contains("client_ID")
+            Conditions(1) = NewClientList.Columns.Contains("client_serial_code")
+            Conditions(2) = NewClientList.Rows.Count > 2
             If Not Conditions(0) Or Not Conditions(1) Or Not Conditions(2) Then
                 UpdateDataTable = False
                 Exit Function
             End If
+            dtClientList = NewClientList
 
             TableName = dtClientList.TableName
             stage = 2

@@ -170,13 +170,18 @@ Public Class ClientStatusRequestTests
     End Sub
 
     <Fact>
-    Sub RefusesListsThatFailTheConditions()
-        Dim request = NewRequest(WriteList("noserial.txt", "1-1-30", Header.Replace("client_serial_code", "serial"), Clients))
+    Sub RefusedListsLeaveTheGoodOne()
+        Dim request = NewRequest(WriteList("list.txt", "15-3-29", Header, Clients))
         Download(request)
+        request.prWeb_Address = WriteList("noserial.txt", "1-1-30", Header.Replace("client_serial_code", "serial"), Clients)
+        Download(request, 1)
         request.prWeb_Address = WriteList("tworows.txt", "1-1-30", Header, Clients(0), Clients(1))
-        Download(request)
-        Assert.Equal(0, Downloads)
+        Download(request, 1)
+        Assert.Equal(1, Downloads)
         Assert.False(request.prClientsListDownloaded)
+        Dim fileExpiry As Date
+        Assert.Equal(Status_On, request.GetClientStatus("SN-3", "", fileExpiry, Nothing, ""))
+        Assert.Equal(New Date(2029, 3, 15), fileExpiry)
     End Sub
 
     <Fact>
