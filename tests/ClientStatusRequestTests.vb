@@ -79,15 +79,6 @@ Public Class ClientStatusRequestTests
     End Sub
 
     <Fact>
-    Sub LoadsTheCachedListOffline()
-        WriteList("cl_lst.ttt", "15-3-29", Header, Clients)
-        Dim request = NewRequest("")
-        request.prLocalFilename = "cl_lst.ttt"
-        Assert.Equal(3, dvClientList.Count)
-        Assert.Equal(Status_Forever, request.GetClientStatus("SN-2", "", Nothing, Nothing, ""))
-    End Sub
-
-    <Fact>
     Sub AnswersStatusBySerialCode()
         Dim request = NewRequest(WriteList("list.txt", "15-3-29", Header, Clients))
         Dim details = "", clientId = "", fileExpiry, clientExpiry As Date, dryContact As Boolean
@@ -149,12 +140,15 @@ Public Class ClientStatusRequestTests
     End Sub
 
     <Fact>
-    Sub CachesTheDownloadWhereItIsReadBack()
+    Sub LoadsTheCachedDownloadOffline()
         Download(NewRequest(WriteList("list.txt", "15-3-29", Header, Clients)))
         Assert.True(File.Exists(Folder & "cl_lst.ttt"))
         dtClientList = Nothing
-        NewRequest("").prLocalFilename = "cl_lst.ttt"
+        dvClientList = Nothing
+        Dim offline = NewRequest("")
+        offline.prLocalFilename = "cl_lst.ttt"
         Assert.Equal(3, dtClientList.Rows.Count)
+        Assert.Equal(Status_Forever, offline.GetClientStatus("SN-2", "", Nothing, Nothing, ""))
     End Sub
 
     <Fact>
