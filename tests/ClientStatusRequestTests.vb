@@ -65,8 +65,7 @@ Public Class ClientStatusRequestTests
         Dim silent As New TcpListener(IPAddress.Loopback, 0)
         silent.Start()
         request.prWeb_Address = "http://127.0.0.1:" & CType(silent.LocalEndpoint, IPEndPoint).Port & "/cl_lst.txt"
-        request.clients_List_request()
-        Pump(Function() False, 6)
+        Download(request, 6)
         silent.Stop()
         Assert.Equal(0, Downloads)
         Assert.False(request.prClientsListDownloaded)
