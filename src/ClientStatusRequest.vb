@@ -49,6 +49,7 @@ Public Class ClientStatusRequest
     End Property
 
     Private Sub DownloadStringInBackground(ByVal address As String)
+        RemoveHandler webClient.DownloadStringCompleted, AddressOf Clients_List_Download_Completed
         AddHandler webClient.DownloadStringCompleted,
             AddressOf Clients_List_Download_Completed
         Timer1.Enabled = True
@@ -72,8 +73,8 @@ Public Class ClientStatusRequest
             If UpdateDataTable(DecryptedClientListStr) Then
                 SaveUnicodeTextFile(myMainPath & myLocalFilename, DecryptedClientListStr)
                 myClientsListDownloaded = True
-                RaiseEvent Clients_List_Downloaded()
                 myInternetConnction = True
+                RaiseEvent Clients_List_Downloaded()
 
             End If
 

@@ -136,6 +136,12 @@ Public Class ClientStatusRequestTests
         Download(request)
         Download(request)
         Assert.Equal(2, Downloads)
+        Dim address = request.prWeb_Address
+        request.prWeb_Address = "no address"
+        request.clients_List_request()
+        request.prWeb_Address = address
+        Download(request)
+        Assert.Equal(3, Downloads)
     End Sub
 
     <Fact>
