@@ -125,13 +125,13 @@ Public Module modClientStatusRequest
     Friend Sub SaveUnicodeTextFile(ByVal FileName As String, ByVal Str As String)
         While (True)
             Try
-                Dim myFile As New System.IO.FileStream(FileName, FileMode.Create, FileAccess.Write) 'myFile
-                Dim writer As New System.IO.StreamWriter(myFile)
-                writer.WriteLine(Str)
-                writer.Close()
-                myFile.Close()
-                writer = Nothing
-                myFile = Nothing
+                Using myFile As New System.IO.FileStream(FileName, FileMode.Create, FileAccess.Write) 'myFile
+                    Dim writer As New System.IO.StreamWriter(myFile)
+                    writer.WriteLine(Str)
+                    writer.Close()
+                    myFile.Close()
+                    writer = Nothing
+                End Using
             Catch ex As Exception
                 If ShowMsgBox Then
                     If MsgBox(ex.Message & vbCr & vbLf & "SaveUnicodeTextFile" & Chr(13) & Chr(10) & FileName & vbCrLf & "Try again?", MsgBoxStyle.YesNo) = MsgBoxResult.Yes Then Continue While
@@ -150,11 +150,12 @@ Public Module modClientStatusRequest
 
             ' Get the response from the internet resource.
             wrResponse = weRequest.GetResponse()
-
-            ' Read the the HTML page designated by the URL.
-            Dim fsStream As Stream = wrResponse.GetResponseStream()
-            srReader = New StreamReader(fsStream)
-            Return srReader.ReadToEnd
+            Using wrResponse
+                ' Read the the HTML page designated by the URL.
+                Dim fsStream As Stream = wrResponse.GetResponseStream()
+                srReader = New StreamReader(fsStream)
+                Return srReader.ReadToEnd
+            End Using
         Catch ex As Exception
             Return ""
         End Try
