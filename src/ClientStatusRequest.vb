@@ -13,18 +13,18 @@ Public Class ClientStatusRequest
     Public Event Clients_List_Downloaded()
     Dim myInternetConnction As Boolean = False
 #End Region
-    Dim Timer1 As System.Windows.Forms.Timer
+    Dim TimeoutTimer As System.Windows.Forms.Timer
     Sub New()
-        Timer1 = New System.Windows.Forms.Timer
-        Timer1.Interval = 5000
-        Timer1.Enabled = False
-        AddHandler Timer1.Tick, AddressOf Timer1_Tick
+        TimeoutTimer = New System.Windows.Forms.Timer
+        TimeoutTimer.Interval = 5000
+        TimeoutTimer.Enabled = False
+        AddHandler TimeoutTimer.Tick, AddressOf TimeoutTimer_Tick
     End Sub
 
-    Private Sub Timer1_Tick()
+    Private Sub TimeoutTimer_Tick()
         webClient.CancelAsync()
         myInternetConnction = False
-        Timer1.Enabled = False
+        TimeoutTimer.Enabled = False
     End Sub
     Sub clients_List_request()
         myClientsListDownloaded = False
@@ -52,7 +52,7 @@ Public Class ClientStatusRequest
         RemoveHandler webClient.DownloadStringCompleted, AddressOf Clients_List_Download_Completed
         AddHandler webClient.DownloadStringCompleted,
             AddressOf Clients_List_Download_Completed
-        Timer1.Enabled = True
+        TimeoutTimer.Enabled = True
         Try
 
             webClient.Encoding = System.Text.Encoding.UTF8
@@ -67,11 +67,11 @@ Public Class ClientStatusRequest
         ByVal e As DownloadStringCompletedEventArgs)
         RemoveHandler webClient.DownloadStringCompleted, AddressOf Clients_List_Download_Completed
         Try
-            Dim DecryptedClientListStr As String
+            Dim EncryptedClientListStr As String
 
-            DecryptedClientListStr = e.Result
-            If UpdateDataTable(DecryptedClientListStr) Then
-                SaveUnicodeTextFile(myMainPath & myLocalFilename, DecryptedClientListStr)
+            EncryptedClientListStr = e.Result
+            If UpdateDataTable(EncryptedClientListStr) Then
+                SaveUnicodeTextFile(myMainPath & myLocalFilename, EncryptedClientListStr)
                 myClientsListDownloaded = True
                 myInternetConnction = True
                 RaiseEvent Clients_List_Downloaded()
@@ -82,16 +82,16 @@ Public Class ClientStatusRequest
             myClientsListDownloaded = False
             myInternetConnction = False
         End Try
-        Timer1.Enabled = False
+        TimeoutTimer.Enabled = False
     End Sub
 
-    Private Function UpdateDataTable(ByVal EneStr As String) As Boolean
+    Private Function UpdateDataTable(ByVal EncryptedStr As String) As Boolean
         Dim stage As Integer
         Dim TableName As String
         Try
-            Dim EncrtyptedClientListStr As String = ENECRYPTION(EneStr, myKey, True)
+            Dim DecryptedClientListStr As String = ENECRYPTION(EncryptedStr, myKey, True)
             stage = 1
-            Dim NewClientList As DataTable = ConvertStringToDataTable_WithoutTab(EncrtyptedClientListStr)
+            Dim NewClientList As DataTable = ConvertStringToDataTable_WithoutTab(DecryptedClientListStr)
             Dim Conditions(2) As Boolean
             Conditions(0) = NewClientList.Columns.Contains("client_ID")
             Conditions(1) = NewClientList.Columns.Contains("client_serial_code")
@@ -117,7 +117,7 @@ Public Class ClientStatusRequest
             dvClientList.Sort = "client_serial_code ASC"
             UpdateDataTable = True
         Catch ex As Exception
-            MsgBox("UpdateDataTable stage=" & stage & vbCrLf & ex.Message & vbCrLf & EneStr.Length.ToString)
+            MsgBox("UpdateDataTable stage=" & stage & vbCrLf & ex.Message & vbCrLf & EncryptedStr.Length.ToString)
             myClientsListDownloaded = False
             UpdateDataTable = False
         End Try
