@@ -1,6 +1,4 @@
 Imports System.Net
-Imports System.Net.NetworkInformation
-Imports System.Threading
 Public Class ClientStatusRequest
 #Region "Support Status"
 
@@ -59,7 +57,6 @@ Public Class ClientStatusRequest
 
             webClient.DownloadStringAsync(New Uri(address))
         Catch ex As Exception
-            ex = ex
         End Try
     End Sub
 
@@ -87,7 +84,6 @@ Public Class ClientStatusRequest
 
     Private Function UpdateDataTable(ByVal EncryptedStr As String) As Boolean
         Dim stage As Integer
-        Dim TableName As String
         Try
             Dim DecryptedClientListStr As String = ENECRYPTION(EncryptedStr, myKey, True)
             stage = 1
@@ -102,7 +98,6 @@ Public Class ClientStatusRequest
             End If
             dtClientList = NewClientList
 
-            TableName = dtClientList.TableName
             stage = 2
             dvClientList = dtClientList.DefaultView
             stage = 3

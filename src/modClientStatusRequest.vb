@@ -169,7 +169,7 @@ Public Module modClientStatusRequest
         Dim tmpStr() As String
         Dim Cols() As String
         Dim flg As Boolean
-        If AllText.ToString = "" Then Return Nothing
+        If AllText = "" Then Return Nothing
         '<<Table Name>> ClientsList
         tmpStr = Split(AllText, SepTableName)
         If tmpStr.Length = 2 Then
@@ -257,7 +257,7 @@ Public Module modClientStatusRequest
     Friend Function ReadLocalFile(ByVal LocalFilename As String) As String
         Dim MyLocalFile As String = myMainPath & LocalFilename
         If My.Computer.FileSystem.FileExists(MyLocalFile) Then
-            Return OpenUnicodeTextFile(myMainPath & LocalFilename)
+            Return OpenUnicodeTextFile(MyLocalFile)
         Else
             MsgBox(LocalFilename & vbCr & vbLf & "File not found")
             modVariables.dtClientList = Nothing
@@ -281,8 +281,6 @@ Public Module modClientStatusRequest
                     Else
                         i += Key(ind)
                     End If
-                Else
-                    i = i
                 End If
                 tmpStr = tmpStr & ChrW(i)
                 If tmpStr.Length > 256 Then
@@ -292,7 +290,6 @@ Public Module modClientStatusRequest
             Next
             sngStr += tmpStr
         Catch ex As Exception
-            ex = ex
         End Try
 
         Return sngStr
