@@ -308,13 +308,13 @@ Public Module modClientStatusRequest
         End Select
     End Function
     Public Function TicksToDays(Ticks As Long) As Integer
-        TicksToDays = Ticks / 10000000 / 24 / 3600
+        TicksToDays = Ticks / TimeSpan.TicksPerSecond / 24 / 3600
     End Function
     Public Function TicksToSeconds(Ticks As Long) As Long
-        Return Ticks / 10000000
+        Return Ticks / TimeSpan.TicksPerSecond
     End Function
     Public Function TicksToMintues(Ticks As Long) As Long
-        Return Ticks / 10000000 / 60
+        Return Ticks / TimeSpan.TicksPerSecond / 60
     End Function
 
 End Module
