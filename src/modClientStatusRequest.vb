@@ -125,7 +125,7 @@ Public Module modClientStatusRequest
     Friend Sub SaveUnicodeTextFile(ByVal FileName As String, ByVal Str As String)
         While (True)
             Try
-                Using myFile As New System.IO.FileStream(FileName, FileMode.Create, FileAccess.Write) 'myFile
+                Using myFile As New System.IO.FileStream(FileName, FileMode.Create, FileAccess.Write)
                     Dim writer As New System.IO.StreamWriter(myFile)
                     writer.WriteLine(Str)
                     writer.Close()
